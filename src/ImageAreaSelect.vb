@@ -7,7 +7,7 @@ Public Class ImageAreaSelect
     ''' GetPixel returns a COLORREF laid out as 0x00BBGGRR, the same layout as an OLE colour, which
     ''' is why every read goes through ColorTranslator.FromOle.
     ''' </summary>
-    Private Declare Function GetPixel Lib "gdi32" (ByVal hDC As Integer, ByVal x As Integer, ByVal y As Integer) As Integer
+    Private Declare Function GetPixel Lib "gdi32" (ByVal hDC As IntPtr, ByVal x As Integer, ByVal y As Integer) As Integer
     Private Structure POINTAPI
         Dim x As Integer
         Dim y As Integer
