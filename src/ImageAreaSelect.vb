@@ -640,61 +640,57 @@ label:
             Case 20
                 ' clickcol 1 keeps compar's sign test positive for a real colour.
                 clickcolr.clickcol = 1
-                clickcolr.s = pix.GetSaturation
+                clickcolr.h = pix.GetHue
 
             Case 21
                 clickcolr.clickcol = 1
-                clickcolr.l = pix.GetBrightness
+                clickcolr.s = pix.GetSaturation
 
             Case 22
                 clickcolr.clickcol = 1
-                clickcolr.h = pix.GetHue
-                clickcolr.s = pix.GetSaturation
+                clickcolr.l = pix.GetBrightness
 
             Case 23
                 clickcolr.clickcol = 1
                 clickcolr.h = pix.GetHue
-                clickcolr.l = pix.GetBrightness
+                clickcolr.s = pix.GetSaturation
 
             Case 24
                 clickcolr.clickcol = 1
-                clickcolr.s = pix.GetSaturation
+                clickcolr.h = pix.GetHue
                 clickcolr.l = pix.GetBrightness
 
             Case 25
                 clickcolr.clickcol = 1
-                clickcolr.h = pix.GetHue
                 clickcolr.s = pix.GetSaturation
                 clickcolr.l = pix.GetBrightness
 
             Case 26
                 clickcolr.clickcol = 1
-                clickcolr.s = pix.GetSaturation
+                clickcolr.h = pix.GetHue
 
             Case 27
                 clickcolr.clickcol = 1
-                clickcolr.l = pix.GetBrightness
+                clickcolr.s = pix.GetSaturation
 
             Case 28
                 clickcolr.clickcol = 1
-                clickcolr.h = pix.GetHue
-                clickcolr.s = pix.GetSaturation
+                clickcolr.l = pix.GetBrightness
 
             Case 29
                 clickcolr.clickcol = 1
 
                 clickcolr.h = pix.GetHue
-                clickcolr.l = pix.GetBrightness
+                clickcolr.s = pix.GetSaturation
 
             Case 30
                 clickcolr.clickcol = 1
-                clickcolr.s = pix.GetSaturation
+                clickcolr.h = pix.GetHue
 
                 clickcolr.l = pix.GetBrightness
 
             Case 31
                 clickcolr.clickcol = 1
-                clickcolr.h = pix.GetHue
                 clickcolr.s = pix.GetSaturation
                 clickcolr.l = pix.GetBrightness
 

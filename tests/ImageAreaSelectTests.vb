@@ -69,6 +69,23 @@ Public Class ImageAreaSelectTests
     End Sub
 
     <Fact>
+    Public Sub HueSaturationLightnessFlagsChooseTheComparedFields()
+        ' A red square with neighbours that differ from it in hue only (left), saturation only
+        ' (top) and lightness only (right), on a ground that differs in all three.
+        g.Clear(Color.FromArgb(30, 30, 90))
+        Fill(Color.FromArgb(255, 0, 0), 15, 10, 8, 8)
+        Fill(Color.FromArgb(0, 255, 0), 10, 10, 5, 8)
+        Fill(Color.FromArgb(191, 64, 64), 15, 5, 8, 5)
+        Fill(Color.FromArgb(128, 0, 0), 23, 10, 5, 8)
+        For Each c In {(1, 1, 1, 15, 10, 23), (1, 0, 0, 15, 5, 28), (0, 1, 0, 10, 10, 28), (0, 0, 1, 10, 5, 23),
+                       (1, 1, 0, 15, 10, 28), (1, 0, 1, 15, 5, 23), (0, 1, 1, 10, 10, 23)}
+            Assert.Equal(Rectangle.FromLTRB(c.Item4, c.Item5, c.Item6, 18), Bounds(1, 10, 18, 14, 2, c.Item1, c.Item2, c.Item3, Color.Red))
+        Next
+        ' Inverse: the area whose saturation differs from the ground's.
+        Assert.Equal(Rectangle.FromLTRB(10, 10, 28, 18), Bounds(3, 10, 18, 14, 2, 0, 1, 0, Color.FromArgb(30, 30, 90)))
+    End Sub
+
+    <Fact>
     Public Sub NoEnclosingOutlineFailsAndKeepsTheLastLineLength()
         g.Clear(Color.White)
         Fill(Color.Red, 10, 5, 8, 6)
