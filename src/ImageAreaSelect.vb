@@ -79,14 +79,14 @@ Public Class ImageAreaSelect
 
     Private Function spray21(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal x As Integer, ByVal y As Integer, ByRef mode1 As Integer, ByRef pixarg As Color, ByRef tolerance As Integer, ByRef initcolor As Color) As Integer
 
-        ' hdc is valid only until ReleaseHdc at the end of this function, and every pixel read in
-        ' comparison, comparpre and the scan goes through it. Drawing on g is not allowed between
-        ' GetHdc and ReleaseHdc.
-        hdc = g.GetHdc
         ' Returns 0 here, which areaselection treats as failure, because only a result above 0
         ' counts.
         If mode1 < 0 Or mode1 > 31 Then Exit Function
         If tolerance < -1 Or tolerance > 100 Then Exit Function
+        ' hdc is valid only until ReleaseHdc at the end of this function, and every pixel read in
+        ' comparison, comparpre and the scan goes through it. Drawing on g is not allowed between
+        ' GetHdc and ReleaseHdc.
+        hdc = g.GetHdc
         ' mode must be set before the Red call below, because Red fills clickcolor according to
         ' mode.
         mode = mode1

@@ -95,4 +95,14 @@ Public Class ImageAreaSelectTests
         Assert.Equal(0, selection.amountoflines)
         Assert.Equal(last, CInt(selection.linelength))
     End Sub
+
+    <Fact>
+    Public Sub ToleranceOutOfRangeFailsAndLeavesTheGraphicsUsable()
+        g.Clear(Color.White)
+        Fill(Color.Red, 10, 5, 8, 6)
+        Assert.Equal(-1, selection.areaselection(g, 40, 30, 1, 150, 12, 7, 3, 0, 0, 0, Color.Empty))
+        Assert.Equal(0, selection.amountoflines)
+        Fill(Color.Red, 18, 5, 2, 6)
+        Assert.Equal(Rectangle.FromLTRB(10, 5, 20, 11), Bounds(0, 0, 12, 7, 0, 0, 0, 0, Color.Empty))
+    End Sub
 End Class
