@@ -39,7 +39,7 @@ Public Class ImageAreaSelect
             Return amountoflines1
         End Get
     End Property
-    ReadOnly Property linelength() As Short
+    ReadOnly Property linelength() As Integer
         Get
             Return linelength1
         End Get
@@ -83,10 +83,11 @@ Public Class ImageAreaSelect
         ' counts.
         If mode1 < 0 Or mode1 > 31 Then Exit Function
         If tolerance < -1 Or tolerance > 100 Then Exit Function
-        ' hdc is valid only until ReleaseHdc at the end of this function, and every pixel read in
-        ' comparison, comparpre and the scan goes through it. Drawing on g is not allowed between
-        ' GetHdc and ReleaseHdc.
+        ' hdc is valid only until ReleaseHdc in the Finally at the end of this function, which runs
+        ' on an exception too, and every pixel read in comparison, comparpre and the scan goes
+        ' through it. Drawing on g is not allowed between GetHdc and ReleaseHdc.
         hdc = g.GetHdc
+        Try
         ' mode must be set before the Red call below, because Red fills clickcolor according to
         ' mode.
         mode = mode1
@@ -225,7 +226,9 @@ label:
         Else
             spray21 = -1
         End If
-        g.ReleaseHdc(hdc)
+        Finally
+            g.ReleaseHdc(hdc)
+        End Try
     End Function
 
     Private output1() As Point
@@ -280,7 +283,7 @@ label:
             counter = counter + 1
             ' After 90000 steps the trace stops even if it has not closed, and the open point list
             ' is still tested against the click point.
-            If counter > 90000 Then Exit Do
+            If counter >= 90000 Then Exit Do
         Loop
 
         Dim in1 As Integer
@@ -299,6 +302,8 @@ label:
         ' Alternate. A candidate found at the lower edge of a non-matching patch above the click
         ' traces around that patch, does not enclose the click, and is rejected here.
         alt = rgn.IsVisible(xorigin, yorigin)
+        rgn.Dispose()
+        grPath.Dispose()
         Return IIf(alt, 1, 0)
     End Function
 

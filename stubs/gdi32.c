@@ -26,7 +26,10 @@ uint32_t GetPixel(gdiplus_graphics_start *hdc, int x, int y)
         /* cairo's ARGB32 and RGB24 pixels are 0xAARRGGBB in native byte order. */
         uint32_t argb = *(uint32_t *)cairo_image_surface_get_data(image);
         colorref = (argb >> 16 & 0xFF) | (argb & 0xFF00) | (argb & 0xFF) << 16;
+        cairo_surface_unmap_image(target, image);
+    } else {
+        /* Unmapping an error image would put the target itself in error. */
+        cairo_surface_destroy(image);
     }
-    cairo_surface_unmap_image(target, image);
     return colorref;
 }

@@ -34,6 +34,16 @@ Public Class ImageAreaSelectTests
         For Each corner In {New Point(10, 5), New Point(18, 5), New Point(18, 11), New Point(10, 11)}
             Assert.Contains(corner, points)
         Next
+        ' A white comb whose outline is 90002 steps long: the trace stops after 90000 and still
+        ' encloses the click.
+        Using comb As New Bitmap(400, 447), combG As Graphics = Graphics.FromImage(comb)
+            combG.Clear(Color.White)
+            For x As Integer = 2 To 398 Step 4
+                combG.FillRectangle(Brushes.Black, x, 0, 2, 446)
+            Next
+            Assert.Equal(90000, selection.areaselection(combG, 400, 447, 0, 0, 1, 10, 0, 0, 0, 0, Color.Empty))
+            Assert.Equal(90000, selection.linelength)
+        End Using
     End Sub
 
     <Fact>
@@ -97,11 +107,14 @@ Public Class ImageAreaSelectTests
     End Sub
 
     <Fact>
-    Public Sub ToleranceOutOfRangeFailsAndLeavesTheGraphicsUsable()
+    Public Sub ToleranceOutOfRangeOrAClickOutsideFailsAndLeavesTheGraphicsUsable()
         g.Clear(Color.White)
         Fill(Color.Red, 10, 5, 8, 6)
         Assert.Equal(-1, selection.areaselection(g, 40, 30, 1, 150, 12, 7, 3, 0, 0, 0, Color.Empty))
         Assert.Equal(0, selection.amountoflines)
+        ' Just right of the picture no outline is found; further out the trace throws.
+        Assert.Equal(-1, selection.areaselection(g, 40, 30, 0, 0, 40, 7, 0, 0, 0, 0, Color.Empty))
+        Assert.ThrowsAny(Of Exception)(Function() selection.areaselection(g, 40, 30, 0, 0, 41, 7, 0, 0, 0, 0, Color.Empty))
         Fill(Color.Red, 18, 5, 2, 6)
         Assert.Equal(Rectangle.FromLTRB(10, 5, 20, 11), Bounds(0, 0, 12, 7, 0, 0, 0, 0, Color.Empty))
     End Sub
