@@ -48,7 +48,7 @@ Public Class ImageAreaSelect
     ''' Traces the outline of the area around (x, y) and returns the last index of its points, or -1
     ''' when no outline encloses the point. RGBorHSLmod picks the match family: 1 for RGB component
     ''' ranges, 2 for hue, saturation and lightness, 3 for the RGB sum. Any other value leaves all
-    ''' three flags at 0, and spray20 then uses exact colour comparison.
+    ''' three flags at 0, and selectbyoptions then uses exact colour comparison.
     ''' </summary>
     Function areaselection(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal bordermode As Integer, ByVal tolerance As Integer, ByVal x As Integer, ByVal y As Integer, ByVal RGBorHSLmod As Integer, ByVal rcomp As Integer, ByVal gcomp As Integer, ByVal bcomp As Integer, ByVal BackColor As Color) As Integer
         Dim res As Integer
@@ -58,7 +58,7 @@ Public Class ImageAreaSelect
         If RGBorHSLmod = 3 Then brightnessmode = 1
         amountoflines1 = 0
         areaselection = -1
-        res = spray20(g, sclwidth1, sclheight1, bordermode, tolerance, x, y, brightnessmode, intensitymode, huemode, rcomp, gcomp, bcomp, BackColor)
+        res = selectbyoptions(g, sclwidth1, sclheight1, bordermode, tolerance, x, y, brightnessmode, intensitymode, huemode, rcomp, gcomp, bcomp, BackColor)
         If res > 0 Then
             linelength1 = res
             amountoflines1 = 1
@@ -68,7 +68,8 @@ Public Class ImageAreaSelect
     End Function
 
     ''' <summary>
-    ''' The reference colour is set once per spray21 call, and every comparison is made against it.
+    ''' The reference colour is set once per selectbymode call, and every comparison is made against
+    ''' it.
     ''' </summary>
     Dim clickcolor As clickcolortype
     Private clickcolmin, clickcolmax As Integer
@@ -77,7 +78,7 @@ Public Class ImageAreaSelect
     Dim hmin, hmax, smin, smax, lmin, lmax As Double
     Dim percentdelta, rgbdelta, hdelta, sdelta, ldelta As Double
 
-    Private Function spray21(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal x As Integer, ByVal y As Integer, ByRef mode1 As Integer, ByRef pixarg As Color, ByRef tolerance As Integer, ByRef initcolor As Color) As Integer
+    Private Function selectbymode(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal x As Integer, ByVal y As Integer, ByRef mode1 As Integer, ByRef pixarg As Color, ByRef tolerance As Integer, ByRef initcolor As Color) As Integer
 
         ' Returns 0 here, which areaselection treats as failure, because only a result above 0
         ' counts.
@@ -88,14 +89,14 @@ Public Class ImageAreaSelect
         ' through it. Drawing on g is not allowed between GetHdc and ReleaseHdc.
         hdc = g.GetHdc
         Try
-        ' mode must be set before the Red call below, because Red fills clickcolor according to
-        ' mode.
+        ' mode must be set before the convertcolor call below, because convertcolor fills clickcolor
+        ' according to mode.
         mode = mode1
-        ' pixarg is BackColor from spray20, so the reference is BackColor in every BorderMode
-        ' unless BackColor is Color.Empty. In that case the clicked pixel is read and written back
-        ' through ByRef.
+        ' pixarg is BackColor from selectbyoptions, so the reference is BackColor in every
+        ' BorderMode unless BackColor is Color.Empty. In that case the clicked pixel is read and
+        ' written back through ByRef.
         If pixarg.IsEmpty Then pixarg = ColorTranslator.FromOle(GetPixel(hdc, x, y))
-        Red(clickcolor, pixarg)
+        convertcolor(clickcolor, pixarg)
         ' Worked values for tolerance 10: rgbdelta 25.5, hdelta 36, and sdelta and ldelta 0.1.
         rgbdelta = (255 * tolerance) / 100
         hdelta = (360 * tolerance) / 100
@@ -108,7 +109,7 @@ Public Class ImageAreaSelect
         Else
             col = initcolor
         End If
-        Red(krab1, col)
+        convertcolor(krab1, col)
         percentdelta = tolerance / 100
         ' makedelta reads clickcolor and the deltas above, so it must stay after them.
         makedelta()
@@ -179,13 +180,13 @@ Public Class ImageAreaSelect
             Else
                 col = ColorTranslator.FromOle(GetPixel(hdc, tempx, tempy))
             End If
-            Red(krab2, col)
+            convertcolor(krab2, col)
             If tempy < 1 Then
                 col = Color.Empty
             Else
                 col = ColorTranslator.FromOle(GetPixel(hdc, tempx, tempy - 1))
             End If
-            Red(krab1, col)
+            convertcolor(krab1, col)
             If compar(krab2) = 1 And compar(krab1) = 0 Then
                 ' If the column to the right (then the one to the left) matches both on this row
                 ' and on the row above, the area continues upward there. The scan moves into that
@@ -222,9 +223,9 @@ label:
                 out(0, i) = output1(i).x
                 out(1, i) = output1(i).y
             Next i
-            spray21 = in2
+            selectbymode = in2
         Else
-            spray21 = -1
+            selectbymode = -1
         End If
         Finally
             g.ReleaseHdc(hdc)
@@ -238,8 +239,8 @@ label:
     Private fPic11hDC As Bitmap
     ''' <summary>
     ''' Traces an outline from a top-edge pixel and returns 1 if the traced path contains the click
-    ''' point (xorigin, yorigin), else 0. output1 keeps the points either way, but spray21 copies
-    ''' them only on 1.
+    ''' point (xorigin, yorigin), else 0. output1 keeps the points either way, but selectbymode
+    ''' copies them only on 1.
     ''' </summary>
     Private Function searchpath(ByVal x As Integer, ByVal y As Integer) As Integer
         ReDim output1(0)
@@ -518,7 +519,7 @@ label:
             col = ColorTranslator.FromOle(GetPixel(hdc, x, y))
         End If
 
-        Red(clickcolr, col)
+        convertcolor(clickcolr, col)
         Return (compar(clickcolr))
 
 
@@ -534,7 +535,7 @@ label:
     ''' outside the picture, gets clickcol -1000 and nothing else is written. The target is ByRef,
     ''' so fields not written keep their earlier values.
     ''' </summary>
-    Private Sub Red(ByRef clickcolr As clickcolortype, ByRef pix As Color)
+    Private Sub convertcolor(ByRef clickcolr As clickcolortype, ByRef pix As Color)
         Dim i As Integer
         If pix.IsEmpty Then
             clickcolr.clickcol = -1000
@@ -711,10 +712,10 @@ label:
         Dim arg1, arg2 As Integer
         arg1 = Math.Sign(argum.clickcol)
         arg2 = Math.Sign(clickcolor.clickcol)
-        ' Red gives an empty colour -1000, and every other result is 0 or more. A negative value
-        ' on either side matches only when both are negative. The reference is always built from a
-        ' real colour, so positions outside the picture never match, and the picture edges act as
-        ' a border.
+        ' convertcolor gives an empty colour -1000, and every other result is 0 or more. A negative
+        ' value on either side matches only when both are negative. The reference is always built
+        ' from a real colour, so positions outside the picture never match, and the picture edges
+        ' act as a border.
         If arg1 < 0 Or arg2 < 0 Then
             If arg1 * arg2 > 0 Then
                 compar = 1
@@ -1213,16 +1214,16 @@ label:
         Dim h, s, l As Double
     End Structure
     ''' <summary>
-    ''' Turns the options into one code from 0 to 31 for spray21. BorderMode 0 gives exact match
-    ''' (0), 1 gives the forward tolerance codes, 2 gives exact inverse (2), and any other value
-    ''' gives the inverse tolerance codes. Brightness takes precedence over intensity, and intensity
-    ''' over hue.
+    ''' Turns the options into one code from 0 to 31 for selectbymode. BorderMode 0 gives exact
+    ''' match (0), 1 gives the forward tolerance codes, 2 gives exact inverse (2), and any other
+    ''' value gives the inverse tolerance codes. Brightness takes precedence over intensity, and
+    ''' intensity over hue.
     ''' </summary>
-    Private Function spray20(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal BorderMode As Integer, ByVal tolerance As Integer, ByVal x As Integer, ByVal y As Integer, ByVal Brightness As Integer, ByVal Intencity As Integer, ByVal Hue As Integer, ByVal rcomp As Integer, ByVal gcomp As Integer, ByVal bcomp As Integer, ByVal BackColor As Color) As Integer
+    Private Function selectbyoptions(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal BorderMode As Integer, ByVal tolerance As Integer, ByVal x As Integer, ByVal y As Integer, ByVal Brightness As Integer, ByVal Intencity As Integer, ByVal Hue As Integer, ByVal rcomp As Integer, ByVal gcomp As Integer, ByVal bcomp As Integer, ByVal BackColor As Color) As Integer
         Dim IC As Color
         Dim modecode As Integer
-        ' With BorderMode 1 the start colour given to spray21 is BackColor as well. Otherwise it
-        ' is Color.Empty, and spray21 reads the clicked pixel.
+        ' With BorderMode 1 the start colour given to selectbymode is BackColor as well. Otherwise
+        ' it is Color.Empty, and selectbymode reads the clicked pixel.
         If BorderMode = 1 Then
             IC = BackColor
         Else
@@ -1318,7 +1319,7 @@ label:
         End If
 
 
-        spray20 = spray21(g, sclwidth1, sclheight1, x, y, modecode, BackColor, tolerance, IC)
+        selectbyoptions = selectbymode(g, sclwidth1, sclheight1, x, y, modecode, BackColor, tolerance, IC)
 
     End Function
 
@@ -1338,14 +1339,14 @@ label:
         Else
             col = ColorTranslator.FromOle(GetPixel(hdc, bordfirstx, i - 1))
         End If
-        Red(c1, col)
+        convertcolor(c1, col)
         res1 = compar(c1)
         If i < 0 Then
             col = Color.Empty
         Else
             col = ColorTranslator.FromOle(GetPixel(hdc, bordfirstx, i))
         End If
-        Red(c2, col)
+        convertcolor(c2, col)
         res2 = compar(c2)
         If res1 = 1 And res2 = 1 Then comparpre = 1
 
