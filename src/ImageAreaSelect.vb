@@ -78,11 +78,11 @@ Public Class ImageAreaSelect
     Dim hmin, hmax, smin, smax, lmin, lmax As Double
     Dim percentdelta, rgbdelta, hdelta, sdelta, ldelta As Double
 
-    Private Function selectbymode(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal x As Integer, ByVal y As Integer, ByRef mode1 As Integer, ByRef pixarg As Color, ByRef tolerance As Integer, ByRef initcolor As Color) As Integer
+    Private Function selectbymode(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal x As Integer, ByVal y As Integer, ByRef modecode As Integer, ByRef pixarg As Color, ByRef tolerance As Integer, ByRef initcolor As Color) As Integer
 
         ' Returns 0 here, which areaselection treats as failure, because only a result above 0
         ' counts.
-        If mode1 < 0 Or mode1 > 31 Then Exit Function
+        If modecode < 0 Or modecode > 31 Then Exit Function
         If tolerance < -1 Or tolerance > 100 Then Exit Function
         ' hdc is valid only until ReleaseHdc in the Finally at the end of this function, which runs
         ' on an exception too, and every pixel read in comparison, comparpre and the scan goes
@@ -91,7 +91,7 @@ Public Class ImageAreaSelect
         Try
         ' mode must be set before the convertcolor call below, because convertcolor fills clickcolor
         ' according to mode.
-        mode = mode1
+        mode = modecode
         ' pixarg is BackColor from selectbyoptions, so the reference is BackColor in every
         ' BorderMode unless BackColor is Color.Empty. In that case the clicked pixel is read and
         ' written back through ByRef.
@@ -109,7 +109,7 @@ Public Class ImageAreaSelect
         Else
             col = initcolor
         End If
-        convertcolor(krab1, col)
+        convertcolor(testcolor, col)
         percentdelta = tolerance / 100
         ' makedelta reads clickcolor and the deltas above, so it must stay after them.
         makedelta()
@@ -119,7 +119,7 @@ Public Class ImageAreaSelect
         ' the start pixel falls on. With BorderMode 2 and a non-empty BackColor, clicking a pixel
         ' equal to BackColor traces pixels equal to it, and clicking any other pixel traces pixels
         ' that differ from it.
-        If compar(krab1) = 0 Then
+        If compar(testcolor) = 0 Then
             ' This switch runs after makedelta. Each forward code reads the same min/max fields or
             ' clickcoldelta as its inverse, so the bounds already computed stay valid.
             Select Case mode
@@ -162,9 +162,9 @@ Public Class ImageAreaSelect
         ' Model is reallocated on every call, so each cell starts at 0. Its indices run from 0 to
         ' sclwidth and from 0 to sclheight inclusive.
         ReDim Model(sclwidth, sclheight)
-        ' boxy keeps one spare slot at the end. Entries 0 to UBound-1 are filled, which is why the
-        ' loop below stops one short.
-        ReDim boxy(0)
+        ' candidates keeps one spare slot at the end. Entries 0 to UBound-1 are filled, which is why
+        ' the loop below stops one short.
+        ReDim candidates(0)
         xorigin = x
         yorigin = y
         Dim tempx, tempy As Integer
@@ -180,50 +180,50 @@ Public Class ImageAreaSelect
             Else
                 col = ColorTranslator.FromOle(GetPixel(hdc, tempx, tempy))
             End If
-            convertcolor(krab2, col)
+            convertcolor(scancolor, col)
             If tempy < 1 Then
                 col = Color.Empty
             Else
                 col = ColorTranslator.FromOle(GetPixel(hdc, tempx, tempy - 1))
             End If
-            convertcolor(krab1, col)
-            If compar(krab2) = 1 And compar(krab1) = 0 Then
+            convertcolor(testcolor, col)
+            If compar(scancolor) = 1 And compar(testcolor) = 0 Then
                 ' If the column to the right (then the one to the left) matches both on this row
                 ' and on the row above, the area continues upward there. The scan moves into that
                 ' column, records nothing for this row and keeps climbing.
                 If comparpre(tempx + 1, tempy) = 1 Then
                     tempx = tempx + 1
-                    GoTo label
+                    GoTo nextrow
                 End If
                 If comparpre(tempx - 1, tempy) = 1 Then
                     tempx = tempx - 1
-                    GoTo label
+                    GoTo nextrow
                 End If
                 ' Otherwise this pixel becomes a candidate start for an outline trace. Candidates
                 ' are stored in scan order, the one nearest the click first.
-                boxy(UBound(boxy)).x = tempx
-                boxy(UBound(boxy)).y = tempy
-                ReDim Preserve boxy(UBound(boxy) + 1)
+                candidates(UBound(candidates)).x = tempx
+                candidates(UBound(candidates)).y = tempy
+                ReDim Preserve candidates(UBound(candidates) + 1)
             End If
-label:
+nextrow:
         Next tempy
-        Dim flplan As Integer
+        Dim found As Integer
         ' Candidates are traced in that order. The first outline whose region contains the click
         ' point is kept, and the remaining candidates are never traced.
-        For i = 0 To UBound(boxy) - 1
-            flplan = searchpath(boxy(i).x, boxy(i).y)
-            If flplan > 0 Then Exit For
+        For i = 0 To UBound(candidates) - 1
+            found = searchpath(candidates(i).x, candidates(i).y)
+            If found > 0 Then Exit For
         Next i
-        If flplan > 0 Then
-            Dim in2 As Integer
-            ' in2 is the last index, one less than the number of points. It is also the return
-            ' value and the highest index resultX and resultY can read.
-            in2 = UBound(output1)
-            For i = 0 To in2
-                out(0, i) = output1(i).x
-                out(1, i) = output1(i).y
+        If found > 0 Then
+            Dim lastindex As Integer
+            ' lastindex is one less than the number of points. It is also the return value and the
+            ' highest index resultX and resultY can read.
+            lastindex = UBound(outlinepoints)
+            For i = 0 To lastindex
+                out(0, i) = outlinepoints(i).x
+                out(1, i) = outlinepoints(i).y
             Next i
-            selectbymode = in2
+            selectbymode = lastindex
         Else
             selectbymode = -1
         End If
@@ -232,22 +232,22 @@ label:
         End Try
     End Function
 
-    Private output1() As Point
+    Private outlinepoints() As Point
     Private output() As POINTAPI
     Dim regionTypes() As Byte
     Private xorigin, yorigin As Integer
     Private fPic11hDC As Bitmap
     ''' <summary>
     ''' Traces an outline from a top-edge pixel and returns 1 if the traced path contains the click
-    ''' point (xorigin, yorigin), else 0. output1 keeps the points either way, but selectbymode
-    ''' copies them only on 1.
+    ''' point (xorigin, yorigin), else 0. outlinepoints keeps the points either way, but
+    ''' selectbymode copies them only on 1.
     ''' </summary>
     Private Function searchpath(ByVal x As Integer, ByVal y As Integer) As Integer
-        ReDim output1(0)
-        output1(0).x = x
-        output1(0).y = y
-        Dim alt As Boolean
-        Dim gawait As Long
+        ReDim outlinepoints(0)
+        outlinepoints(0).x = x
+        outlinepoints(0).y = y
+        Dim enclosed As Boolean
+        Dim i As Long
         Dim direction As Short
         Dim counter As Integer
         direction = 8
@@ -275,9 +275,9 @@ label:
             ' The new point is appended before the visited check. A finished outline therefore
             ' ends with a repeat of a point already in the list, and it always has at least two
             ' points.
-            ReDim Preserve output1(UBound(output1) + 1)
-            output1(UBound(output1)).x = x
-            output1(UBound(output1)).y = y
+            ReDim Preserve outlinepoints(UBound(outlinepoints) + 1)
+            outlinepoints(UBound(outlinepoints)).x = x
+            outlinepoints(UBound(outlinepoints)).y = y
 
             If Model(x, y) = -10 Then Exit Do
             Model(x, y) = -10
@@ -287,25 +287,25 @@ label:
             If counter >= 90000 Then Exit Do
         Loop
 
-        Dim in1 As Integer
-        in1 = UBound(output1)
-        ReDim regionTypes(in1)
+        Dim lastindex As Integer
+        lastindex = UBound(outlinepoints)
+        ReDim regionTypes(lastindex)
 
 
-        For gawait = 0 To in1
+        For i = 0 To lastindex
             ' &H1 is PathPointType.Line, so every point is joined to the previous one by a
             ' straight line and the path is a polygon through the traced points.
-            regionTypes(gawait) = &H1
-        Next gawait
-        Dim grPath As New System.Drawing.Drawing2D.GraphicsPath(output1, regionTypes)
+            regionTypes(i) = &H1
+        Next i
+        Dim grPath As New System.Drawing.Drawing2D.GraphicsPath(outlinepoints, regionTypes)
         Dim rgn As New System.Drawing.Region(grPath)
         ' The click point is tested against the polygon using the GraphicsPath default fill mode,
         ' Alternate. A candidate found at the lower edge of a non-matching patch above the click
         ' traces around that patch, does not enclose the click, and is rejected here.
-        alt = rgn.IsVisible(xorigin, yorigin)
+        enclosed = rgn.IsVisible(xorigin, yorigin)
         rgn.Dispose()
         grPath.Dispose()
-        Return IIf(alt, 1, 0)
+        Return IIf(enclosed, 1, 0)
     End Function
 
     ''' <summary>
@@ -526,10 +526,10 @@ label:
     End Function
 
     Private hdc As IntPtr
-    Private boxy() As Point
+    Private candidates() As Point
     Private Rgbcolor As Integer
     Dim mode As Integer
-    Dim krab1, krab2 As clickcolortype
+    Dim testcolor, scancolor As clickcolortype
     ''' <summary>
     ''' Converts a colour into the fields the current mode uses. An empty colour, used for positions
     ''' outside the picture, gets clickcol -1000 and nothing else is written. The target is ByRef,
@@ -1219,21 +1219,21 @@ label:
     ''' value gives the inverse tolerance codes. Brightness takes precedence over intensity, and
     ''' intensity over hue.
     ''' </summary>
-    Private Function selectbyoptions(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal BorderMode As Integer, ByVal tolerance As Integer, ByVal x As Integer, ByVal y As Integer, ByVal Brightness As Integer, ByVal Intencity As Integer, ByVal Hue As Integer, ByVal rcomp As Integer, ByVal gcomp As Integer, ByVal bcomp As Integer, ByVal BackColor As Color) As Integer
-        Dim IC As Color
+    Private Function selectbyoptions(ByRef g As Graphics, ByVal sclwidth1 As Integer, ByVal sclheight1 As Integer, ByVal BorderMode As Integer, ByVal tolerance As Integer, ByVal x As Integer, ByVal y As Integer, ByVal Brightness As Integer, ByVal Intensity As Integer, ByVal Hue As Integer, ByVal rcomp As Integer, ByVal gcomp As Integer, ByVal bcomp As Integer, ByVal BackColor As Color) As Integer
+        Dim initcolor As Color
         Dim modecode As Integer
         ' With BorderMode 1 the start colour given to selectbymode is BackColor as well. Otherwise
         ' it is Color.Empty, and selectbymode reads the clicked pixel.
         If BorderMode = 1 Then
-            IC = BackColor
+            initcolor = BackColor
         Else
-            IC = Color.Empty
+            initcolor = Color.Empty
         End If
         If BorderMode = 1 Or BorderMode = 3 Then
             If Brightness = 1 Then
-                Intencity = 0
+                Intensity = 0
                 Hue = 0
-            ElseIf Intencity = 1 Then
+            ElseIf Intensity = 1 Then
                 Hue = 0
             End If
         End If
@@ -1242,7 +1242,7 @@ label:
                 modecode = 0
             ElseIf Brightness = 1 Then
                 modecode = 1
-            ElseIf Intencity = 1 Then
+            ElseIf Intensity = 1 Then
                 ' rcomp, gcomp and bcomp must each be 0 or 1. A combination not listed, such as
                 ' all three 0, leaves modecode at 0, which is exact matching.
                 If rcomp = 1 And gcomp = 1 And bcomp = 1 Then
@@ -1284,7 +1284,7 @@ label:
             modecode = 2
         ElseIf Brightness = 1 Then
             modecode = 5
-        ElseIf Intencity = 1 Then
+        ElseIf Intensity = 1 Then
             If rcomp = 1 And gcomp = 1 And bcomp = 1 Then
                 modecode = 6
             ElseIf rcomp = 1 And gcomp = 1 And bcomp = 0 Then
@@ -1319,7 +1319,7 @@ label:
         End If
 
 
-        selectbyoptions = selectbymode(g, sclwidth1, sclheight1, x, y, modecode, BackColor, tolerance, IC)
+        selectbyoptions = selectbymode(g, sclwidth1, sclheight1, x, y, modecode, BackColor, tolerance, initcolor)
 
     End Function
 
