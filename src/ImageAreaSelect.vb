@@ -251,18 +251,16 @@ nextrow:
         Dim direction As Short
         Dim counter As Integer
         direction = 8
-        Dim tempdirection As Short
         ' Visited cells are marked -10 in Model. The start is marked before the first step, so
         ' coming back to it ends the trace.
         Model(x, y) = -10
         counter = 0
         Do
-            tempdirection = analysis(direction, x, y)
-            direction = tempdirection
+            direction = analysis(direction, x, y)
             ' Direction codes, with y growing downward: 1 down-right, 2 down, 3 down-left, 4 left,
             ' 5 up-left, 6 up, 7 up-right, 8 right. The trace starts heading right (8) from a
             ' top-edge pixel found by the upward scan.
-            Select Case tempdirection
+            Select Case direction
                 Case 1 : x = x + 1 : y = y + 1
                 Case 2 : y = y + 1
                 Case 3 : x = x - 1 : y = y + 1
@@ -293,9 +291,9 @@ nextrow:
 
 
         For i = 0 To lastindex
-            ' &H1 is PathPointType.Line, so every point is joined to the previous one by a
-            ' straight line and the path is a polygon through the traced points.
-            regionTypes(i) = &H1
+            ' PathPointType.Line joins every point to the previous one by a straight line, so the
+            ' path is a polygon through the traced points.
+            regionTypes(i) = System.Drawing.Drawing2D.PathPointType.Line
         Next i
         Dim grPath As New System.Drawing.Drawing2D.GraphicsPath(outlinepoints, regionTypes)
         Dim rgn As New System.Drawing.Region(grPath)
@@ -520,7 +518,7 @@ nextrow:
         End If
 
         convertcolor(clickcolr, col)
-        Return (compar(clickcolr))
+        Return compar(clickcolr)
 
 
     End Function

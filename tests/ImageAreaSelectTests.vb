@@ -28,7 +28,7 @@ Public Class ImageAreaSelectTests
         Fill(Color.Red, 10, 5, 8, 6)
         Dim points = Outline(0, 0, 12, 7, 0, 0, 0, 0, Color.Empty)
         Assert.Equal(1, selection.amountoflines)
-        Assert.Equal(points.Count - 1, CInt(selection.linelength))
+        Assert.Equal(points.Count - 1, selection.linelength)
         Assert.Equal(points(0), points(points.Count - 1))
         Assert.Equal(Rectangle.FromLTRB(10, 5, 18, 11), Bounds(0, 0, 12, 7, 0, 0, 0, 0, Color.Empty))
         For Each corner In {New Point(10, 5), New Point(18, 5), New Point(18, 11), New Point(10, 11)}
@@ -103,7 +103,7 @@ Public Class ImageAreaSelectTests
         ' Below the square, the square's outline is found but does not enclose the point.
         Assert.Equal(-1, selection.areaselection(g, 40, 30, 1, 10, 12, 15, 3, 0, 0, 0, Color.Red))
         Assert.Equal(0, selection.amountoflines)
-        Assert.Equal(last, CInt(selection.linelength))
+        Assert.Equal(last, selection.linelength)
     End Sub
 
     <Fact>
